@@ -1,5 +1,5 @@
 ' Routes incoming SOAP requests only after two checks on their security header: some signature
-' must cover the SOAP body, and some X.509 token must carry one fixed certificate hash.
+' must cover the SOAP body, and some X.509 token must carry the trusted certificate hash.
 ' ProcessRequestMessage calls VerifySignatureSender, which calls IsMessageSigned first, and then
 ' either hands the message to the base router or throws a SecurityFault. Requests that pass are
 ' forwarded through a pipeline whose output filter is SWMOutputFilter.
@@ -49,11 +49,11 @@ Public Class RoutingHandler
             If TypeOf sToken Is X509SecurityToken Then
                 Dim x509Token As X509SecurityToken = sToken
                 ' GetCertHashString gives the certificate's SHA-1 hash as hex. The first X.509
-                ' token whose hash equals the fixed value is enough; with no X.509 token or no
-                ' match, the loop ends and False is returned.
+                ' token whose hash equals the trustedCertificateHash appSetting is enough; with no
+                ' X.509 token or no match, the loop ends and False is returned.
                 If DirectCast( _
                 x509Token.Certificate,  _
-                X509Certificate).GetCertHashString = "CA7601381B4578502B62B8809825664F1E78DFA2" Then
+                X509Certificate).GetCertHashString = System.Configuration.ConfigurationManager.AppSettings("trustedCertificateHash") Then
                     Return True
                 End If
             End If

@@ -1,0 +1,1 @@
+<%@ Application Inherits="sr2.Global" %>
