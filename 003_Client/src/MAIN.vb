@@ -31,7 +31,7 @@ Partial Public Class MAIN
 
         ' SendNone keeps the password out of the message. The token is still the signing key,
         ' so the receiver must already know the password to check the signature.
-        Dim userToken As New UsernameToken("demouser", "YOUR_PASSWORD", PasswordOption.SendNone)
+        Dim userToken As New UsernameToken("demouser", "DEF", PasswordOption.SendNone)
 
 
         'Create Certificate Store object 
