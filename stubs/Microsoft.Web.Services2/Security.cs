@@ -109,7 +109,7 @@ namespace Microsoft.Web.Services2.Security
 				aes.Key = EncryptedXml.DecryptKey(key.CipherData.CipherValue, (RSA)certificate.PrivateKey, true);
 				foreach (DataReference reference in key.ReferenceList)
 				{
-					XmlElement encrypted = new SecuritySignedXml(envelope).GetIdElement(envelope, reference.Uri.TrimStart('#'));
+					XmlElement encrypted = (XmlElement)envelope.SelectSingleNode("//*[@Id='" + reference.Uri.Substring(1) + "']");
 					XmlEncryptedData data = new XmlEncryptedData();
 					data.LoadXml(encrypted);
 					EncryptedXml xml = new EncryptedXml(envelope);

@@ -48,7 +48,7 @@ namespace Microsoft.Web.Services2
 
 		public static IEnumerable<XmlElement> Children(XmlElement parent, string localName, string ns)
 		{
-			return parent == null ? Enumerable.Empty<XmlElement>() : parent.ChildNodes.OfType<XmlElement>().Where(e => e.LocalName == localName && e.NamespaceURI == ns).ToList();
+			return parent.ChildNodes.OfType<XmlElement>().Where(e => e.LocalName == localName && e.NamespaceURI == ns).ToList();
 		}
 	}
 
@@ -148,13 +148,7 @@ namespace Microsoft.Web.Services2
 			public override string Method { get { return inner.Method; } set { inner.Method = value; } }
 			public override WebHeaderCollection Headers { get { return inner.Headers; } set { inner.Headers = value; } }
 			public override string ContentType { get { return inner.ContentType; } set { inner.ContentType = value; } }
-			public override long ContentLength { get { return inner.ContentLength; } set { } }
 			public override Uri RequestUri { get { return inner.RequestUri; } }
-			public override int Timeout { get { return inner.Timeout; } set { inner.Timeout = value; } }
-			public override ICredentials Credentials { get { return inner.Credentials; } set { inner.Credentials = value; } }
-			public override bool PreAuthenticate { get { return inner.PreAuthenticate; } set { inner.PreAuthenticate = value; } }
-			public override string ConnectionGroupName { get { return inner.ConnectionGroupName; } set { inner.ConnectionGroupName = value; } }
-			public override IWebProxy Proxy { get { return inner.Proxy; } set { inner.Proxy = value; } }
 
 			public override Stream GetRequestStream() { return written; }
 
@@ -181,8 +175,6 @@ namespace Microsoft.Web.Services2
 			}
 
 			public override WebResponse EndGetResponse(IAsyncResult asyncResult) { return inner.EndGetResponse(asyncResult); }
-
-			public override void Abort() { inner.Abort(); }
 
 			private void Send()
 			{
