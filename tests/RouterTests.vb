@@ -96,5 +96,14 @@ Public Class RouterTests
         Dim fault As SoapException = Assert.Catch(Of SoapException)(Sub() proxy.ProcessTransaction("42"))
         Assert.That(fault.Code, [Is].EqualTo(SoapException.MustUnderstandFaultCode))
         Assert.That(fault.Message, Does.Contain("An invalid security token was provided"))
+
+        ' Carries the trusted certificate, but the body is signed by another.
+        proxy = New Client.securesoapnodechain.indexWse()
+        proxy.Url = Sr2Url
+        proxy.RequestSoapContext.Security.Tokens.Add(New X509SecurityToken(Certificate("gBfo0147lM6cKnTbbMSuMVvmFY4=")))
+        proxy.RequestSoapContext.Security.Tokens.Add(other)
+        proxy.RequestSoapContext.Security.Elements.Add(New MessageSignature(other))
+        fault = Assert.Catch(Of SoapException)(Sub() proxy.ProcessTransaction("42"))
+        Assert.That(fault.Message, Does.Contain("An invalid security token was provided"))
     End Sub
 End Class

@@ -18,11 +18,11 @@ Public Class ServiceTests
     End Sub
 
     ' Sends through the whole chain a request signed by a UsernameToken for the next node.
-    Private Shared Function ProcessTransactionAs(ByVal password As String) As String
+    Private Shared Function ProcessTransactionAs(ByVal username As String, ByVal password As String) As String
         Dim proxy As New Client.securesoapnodechain.indexWse()
         Dim header As New Microsoft.Web.Services2.Security.Security()
         header.Actor = "http://schemas.xmlsoap.org/soap/actor/next"
-        Dim token As New UsernameToken("demouser", password, PasswordOption.SendNone)
+        Dim token As New UsernameToken(username, password, PasswordOption.SendNone)
         header.Tokens.Add(token)
         header.Elements.Add(New MessageSignature(token))
         proxy.RequestSoapContext.ExtendedSecurity.Add(header)
@@ -30,9 +30,10 @@ Public Class ServiceTests
     End Function
 
     <Test()> _
-    Public Sub ServiceAcceptsOnlyThePasswordOfTheTokenManager()
-        Assert.That(ProcessTransactionAs("DEF"), [Is].EqualTo("Transaction Success"))
-        Assert.Catch(Of SoapException)(Sub() ProcessTransactionAs("YOUR_PASSWORD"))
+    Public Sub ServiceAcceptsOnlyTheAccountsOwnPassword()
+        Assert.That(ProcessTransactionAs("demouser", "DEF"), [Is].EqualTo("Transaction Success"))
+        Assert.Catch(Of SoapException)(Sub() ProcessTransactionAs("demouser", "YOUR_PASSWORD"))
+        Assert.Catch(Of SoapException)(Sub() ProcessTransactionAs("otheruser", "DEF"))
     End Sub
 
     <Test()> _

@@ -1,5 +1,6 @@
 ' Routes incoming SOAP requests only after two checks on their security header: some signature
-' must cover the SOAP body, and some X.509 token must carry the trusted certificate hash.
+' must cover the SOAP body, and one such signature must be made by an X.509 token that carries the
+' trusted certificate hash.
 ' ProcessRequestMessage calls VerifySignatureSender, which calls IsMessageSigned first, and then
 ' either hands the message to the base router or throws a SecurityFault. Requests that pass are
 ' forwarded through a pipeline whose output filter is SWMOutputFilter.
@@ -49,11 +50,11 @@ Public Class RoutingHandler
             If TypeOf sToken Is X509SecurityToken Then
                 Dim x509Token As X509SecurityToken = sToken
                 ' GetCertHashString gives the certificate's SHA-1 hash as hex. The first X.509
-                ' token whose hash equals the trustedCertificateHash appSetting is enough; with no
-                ' X.509 token or no match, the loop ends and False is returned.
+                ' token whose hash equals the trustedCertificateHash appSetting and that signed the
+                ' body is enough; with no X.509 token or no match, the loop ends and False is returned.
                 If DirectCast( _
                 x509Token.Certificate,  _
-                X509Certificate).GetCertHashString = System.Configuration.ConfigurationManager.AppSettings("trustedCertificateHash") Then
+                X509Certificate).GetCertHashString = System.Configuration.ConfigurationManager.AppSettings("trustedCertificateHash") AndAlso IsMessageSigned(context, x509Token) Then
                     Return True
                 End If
             End If
@@ -61,7 +62,7 @@ Public Class RoutingHandler
         Return False
     End Function
 
-    Private Function IsMessageSigned(ByVal context As SoapContext) As Boolean
+    Private Function IsMessageSigned(ByVal context As SoapContext, Optional ByVal signingToken As SecurityToken = Nothing) As Boolean
 
         Dim sElem As ISecurityElement
         Dim msg As MessageSignature
@@ -69,8 +70,9 @@ Public Class RoutingHandler
             If TypeOf sElem Is MessageSignature Then
                 msg = sElem
                 ' The flags are tested with And, so a signature covering the body plus other parts
-                ' also counts, while one over headers only does not.
-                If (msg.SignatureOptions And SignatureOptions.IncludeSoapBody) <> 0 Then
+                ' also counts, while one over headers only does not. Given a token, only its own
+                ' signatures count.
+                If (msg.SignatureOptions And SignatureOptions.IncludeSoapBody) <> 0 AndAlso (signingToken Is Nothing OrElse msg.SigningToken Is signingToken) Then
                     Return True
                 End If
             End If

@@ -63,6 +63,7 @@ Public Class SWMOutputFilter : Inherits SoapOutputFilter
         ' fail.
         cs.OpenRead()
         myCert = cs.FindCertificateByKeyIdentifier(FromBase64String("gBfo0147lM6cKnTbbMSuMVvmFY4="))(0)
+        cs.Close()
 
         'Load Shasta SecurityToken into Security
         myToken = New X509SecurityToken(myCert)
@@ -158,7 +159,7 @@ Public Class SWMOutputFilter : Inherits SoapOutputFilter
         'Save the SoapEnvelopeID of everything that was just encrypted into a Refer List
         nodelist = env.Body.GetElementsByTagName( _
           "EncryptedData", _
-          "xenc")
+          "http://www.w3.org/2001/04/xmlenc#")
         For Each docElmt In nodelist
             refList.Add(docElmt.Attributes("Id").Value)
         Next

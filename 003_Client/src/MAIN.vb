@@ -44,6 +44,7 @@ Partial Public Class MAIN
         ' Indexing (0) throws if no certificate in the AddressBook store has this key
         ' identifier.
         objIntermediary2 = objCertificateStore.FindCertificateByKeyIdentifier(System.Convert.FromBase64String("bBwPfItvKp3b6TNDq+14qs58VJQ="))(0)
+        objCertificateStore.Close()
 
         'Create an X.509 binary security token
         Dim x509SecurityTokenEncriptor As New X509SecurityToken(objIntermediary2)

@@ -19,8 +19,10 @@ namespace SecureSOAPNodeChain
 		}
 
 		protected override string AuthenticateToken(Microsoft.Web.Services2.Security.Tokens.UsernameToken token) {
-			// Return the password expected for every username.
-			return "DEF";
+			// Return the password that web.config's credentials hold for this username; none for an unknown one.
+			System.Web.Configuration.AuthenticationSection section = (System.Web.Configuration.AuthenticationSection)System.Web.Configuration.WebConfigurationManager.GetSection("system.web/authentication");
+			System.Web.Configuration.FormsAuthenticationUser user = section.Forms.Credentials.Users[token.Username];
+			return user == null ? null : user.Password;
 		}
 
 	}

@@ -38,6 +38,8 @@ namespace Microsoft.Web.Services2.Security.X509
 			return true;
 		}
 
+		public void Close() { store.Close(); }
+
 		// The certificates whose Subject Key Identifier equals the bytes, with their private keys where the store has them.
 		public X509Certificate[] FindCertificateByKeyIdentifier(byte[] keyIdentifier)
 		{
