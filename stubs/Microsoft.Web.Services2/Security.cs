@@ -103,6 +103,7 @@ namespace Microsoft.Web.Services2.Security
 				X509CertificateStore store = X509CertificateStore.LocalMachineStore("My");
 				store.OpenRead();
 				X509Certificate certificate = store.FindCertificateByKeyIdentifier(Convert.FromBase64String(identifier.InnerText)).FirstOrDefault();
+				store.Close();
 				if (certificate == null || !certificate.HasPrivateKey)
 					throw new SecurityFault("No private key for the encrypted key", SoapException.ClientFaultCode);
 				SymmetricAlgorithm aes = new RijndaelManaged();
