@@ -16,10 +16,10 @@ setup)
 	;;
 build)
 	dotnet build tests/Tests.vbproj
-	mkdir -p sr1/bin && cp 001_sr2/src/bin/*.dll sr1/bin/
+	mkdir -p sr1/bin && cp sr2/bin/*.dll sr1/bin/
 	;;
 start)
-	fastcgi-mono-server4 /socket=tcp:127.0.0.1:9000 /applications=/securesoapnodechain/sr1:$root/sr1,/securesoapnodechain/sr2:$root/001_sr2/src,/securesoapnodechain/service:$root/004_SecureSOAPNodeChain/src > /tmp/securesoapnodechain-fastcgi.log 2>&1 &
+	fastcgi-mono-server4 /socket=tcp:127.0.0.1:9000 /applications=/securesoapnodechain/sr1:$root/sr1,/securesoapnodechain/sr2:$root/sr2,/securesoapnodechain/service:$root/SecureSOAPNodeChain > /tmp/securesoapnodechain-fastcgi.log 2>&1 &
 	echo $! > $pidfile
 	nginx -c "$root/nginx.conf"
 	for i in $(seq 60); do curl -sf -o /dev/null "http://localhost/securesoapnodechain/service/index.asmx?wsdl" && exit 0; sleep 1; done
@@ -45,7 +45,7 @@ test)
 	;;
 client)
 	export PATH="$root/stubs:$PATH"
-	if [ -n "$DISPLAY" ]; then exec mono 003_Client/src/bin/Client.exe; else exec xvfb-run -a mono 003_Client/src/bin/Client.exe; fi
+	if [ -n "$DISPLAY" ]; then exec mono Client/bin/Client.exe; else exec xvfb-run -a mono Client/bin/Client.exe; fi
 	;;
 *)
 	sed -n '2,6p' "$0"; exit 2
