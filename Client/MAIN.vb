@@ -51,10 +51,6 @@ Partial Public Class MAIN
 
         'Create a new empty Security object that will be targetted for the next node in the chain
         Dim nodeSecurityHeader As New Microsoft.Web.Services2.Security.Security
-        Dim securityTimestamp As Utility.Timestamp
-
-
-        securityTimestamp = nodeSecurityHeader.Timestamp
 
         ' Under the SOAP 1.1 "next" role, the first node that receives the message processes
         ' this signed header. The body encryption below is keyed to the intermediary2

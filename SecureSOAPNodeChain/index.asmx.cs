@@ -6,7 +6,7 @@ using Microsoft.Web.Services2.Security.Tokens;
 namespace SecureSOAPNodeChain
 {
 	/// <summary>
-	/// Summary description for NodeStore
+	/// Summary description for index.
 	/// </summary>
 	/// 
 	[WebService(Namespace="http://demos.example/SecureSOAPNodeChain/index")]

@@ -6,7 +6,6 @@
 ' forwarded through a pipeline whose output filter is SWMOutputFilter.
 Imports Microsoft.Web.Services2.Messaging
 Imports Microsoft.Web.Services2
-Imports System.Security.Cryptography.X509Certificates
 Imports Microsoft.Web.Services2.Security
 Imports Microsoft.Web.Services2.Security.Tokens
 
@@ -52,9 +51,7 @@ Public Class RoutingHandler
                 ' GetCertHashString gives the certificate's SHA-1 hash as hex. The first X.509
                 ' token whose hash equals the trustedCertificateHash appSetting and that signed the
                 ' body is enough; with no X.509 token or no match, the loop ends and False is returned.
-                If DirectCast( _
-                x509Token.Certificate,  _
-                X509Certificate).GetCertHashString = System.Configuration.ConfigurationManager.AppSettings("trustedCertificateHash") AndAlso IsMessageSigned(context, x509Token) Then
+                If x509Token.Certificate.GetCertHashString = System.Configuration.ConfigurationManager.AppSettings("trustedCertificateHash") AndAlso IsMessageSigned(context, x509Token) Then
                     Return True
                 End If
             End If

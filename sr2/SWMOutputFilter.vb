@@ -29,7 +29,6 @@ Public Class SWMOutputFilter : Inherits SoapOutputFilter
         Dim secElement As XmlElement
         Dim docElmt As XmlNode
         Dim nodelist As XmlNodeList
-        Dim counter As Int32
         Dim myCert As X509Certificate
         Dim myToken As X509SecurityToken
         Dim mySig As MessageSignature
@@ -117,7 +116,6 @@ Public Class SWMOutputFilter : Inherits SoapOutputFilter
         Dim secElement As XmlElement
         Dim docElmt As XmlNode
         Dim nodeList As XmlNodeList
-        Dim counter As Int32
         Dim myToken As UsernameToken
         Dim myEncryptedData As EncryptedData
         Dim mySecurityHeader As New Security()
